@@ -73,10 +73,11 @@ Public Class DBClient
             Dim cmdString As New SQLClient.SqlCommand(StrSql, oConDB)
             oConDB.Open()
             cmdString.ExecuteNonQuery()
-            oConDB.Close()
 
         Catch ex As Exception
             LblError.Text = ex.Message
+        Finally
+            oConDB.Close()
         End Try
     End Sub
     '-- For Select Statement
@@ -104,8 +105,8 @@ Public Class DBClient
     End Sub
 
     Private Sub BtnStructure_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnStructure.Click
+        Dim oConn As New SqlClient.SqlConnection
         Try
-            Dim oConn As New SqlClient.SqlConnection
             oConn.ConnectionString = ConfigurationSettings.AppSettings("DataSource")
 
             oConn.Open()
@@ -124,11 +125,12 @@ Public Class DBClient
             DataGrid1.DataSource = oDt
             Me.DataBind()
 
-            oConn.Close()
         Catch ex As Exception
 
             LblError.Text = ex.Message
 
+        Finally
+            oConn.Close()
         End Try
     End Sub
 

@@ -64,8 +64,17 @@ Public Class SiteTests
         Assert.Equal("Select * from [Odd]]Name]", node.StandardOutput.ReadToEnd().Trim())
     End Sub
 
+    ' Established connections from this machine to the database on 127.0.0.1:1433
+    Shared Function DatabaseConnections() As Integer
+        Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = 1433 AndAlso c.State = Net.NetworkInformation.TcpState.Established)
+    End Function
+
+    ' A failed statement gives its connection back to the pool: the next one opens no new connection
     <Fact> Sub BadStatementShowsTheDatabaseMessage()
         Open("DBClient.aspx")
+        Dim connections = DatabaseConnections()
         Assert.Matches("LblError[^>]*>[^<]*no such table: Missing", Post("txtDDL", "drop table Missing", "BtnExecute", "Execute"))
+        Post("txtDDL", "drop table Missing", "BtnExecute", "Execute")
+        Assert.Equal(connections, DatabaseConnections())
     End Sub
 End Class
