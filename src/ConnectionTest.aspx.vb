@@ -30,9 +30,6 @@ Public Class ConnectionTest
 
     Private Sub btnTest_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnTest.Click
         Dim cn As New SqlClient.SqlConnection
-        Dim ds As SqlClient.SqlDataAdapter
-        Dim oReader As SqlClient.SqlDataReader
-        Dim StrSql As String
 
         Try
             cn.ConnectionString = ConfigurationSettings.AppSettings("Datasource")
